@@ -102,7 +102,7 @@ Public Class Ethernet
         Public Function Client_Connect(ByVal IPaddress As String, ByVal Port As Integer) As Boolean
             Try
                 Me.Client = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-                Dim remoteEP As New IPEndPoint(IPAddress.Parse(IPaddress), Port)
+                Dim remoteEP As New IPEndPoint(System.Net.IPAddress.Parse(IPaddress), Port)
                 Client.Connect(remoteEP)
                 Dim state As New StateObject()
                 state.workSocket = Client
@@ -1597,7 +1597,7 @@ Public Class Ethernet
                                                             End Function).ToArray()
             'filtering
             Return allIPs.Where(Function(a)
-                                    Return Not IPAddress.IsLoopback(a)
+                                    Return Not System.Net.IPAddress.IsLoopback(a)
                                 End Function).ToArray()
 
         End Function

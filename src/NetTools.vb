@@ -3,9 +3,9 @@ Imports System.Net.NetworkInformation
 Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports System.Xml
-Imports SICK_Work
-Imports SICK_Work.Ethernet
-Imports SICK_Work.SICK_NetTools
+Imports WelteRio
+Imports WelteRio.Ethernet
+Imports WelteRio.SICK_NetTools
 
 Public Class NetTools
     Private Shared _address As IPAddress
