@@ -965,8 +965,8 @@ Public Class Ethernet
             Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
             If Info.Listener IsNot Nothing AndAlso Not Info.Cancel Then
                 Dim connectionInfo = DirectCast(result.AsyncState, ConnectionInfo)
-                Info.Connections.Add(connectionInfo)
                 connectionInfo.AcceptClient(result)
+                Info.Connections.Add(connectionInfo)
                 ' Accepting again right away lets the next client connect while this one is being
                 ' set up.
                 ListenForNewClient()
@@ -1182,6 +1182,7 @@ Public Class Ethernet
             ' passed the checks.
             _ActiveConnections = ActiveClientsTemp.Count
             ActiveClientArray = ActiveClientsTemp.ToArray
+            _ActiveClients = ActiveClientsTemp
             RaiseEvent ActiveClientsChanged()
 
         End Sub
