@@ -1,0 +1,50 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports Xunit
+
+' Parts of the library keep Shared state (the UDP socket, TCP_client's flag, USB), so no two
+' tests run at once.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Module Helpers
+
+    ''' <summary>
+    ''' Polls the condition every 20 ms for at most the given time.
+    ''' </summary>
+    Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal milliseconds As Integer = 5000) As Boolean
+        Dim until As Date = Date.Now.AddMilliseconds(milliseconds)
+        While Date.Now < until
+            If condition() Then Return True
+            Threading.Thread.Sleep(20)
+        End While
+        Return condition()
+    End Function
+
+    Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return port
+    End Function
+
+    ''' <summary>
+    ''' Reads exactly count bytes, failing the test when they don't arrive within two seconds.
+    ''' </summary>
+    Function ReadBytes(ByVal peer As TcpClient, ByVal count As Integer) As Byte()
+        Dim buffer(count - 1) As Byte
+        Dim got As Integer = 0
+        peer.ReceiveTimeout = 2000
+        While got < count
+            Dim n As Integer = peer.GetStream().Read(buffer, got, count - got)
+            If n = 0 Then Throw New Exception("peer closed after " & got & " bytes")
+            got += n
+        End While
+        Return buffer
+    End Function
+
+    Function Ascii(ByVal s As String) As Byte()
+        Return Text.Encoding.ASCII.GetBytes(s)
+    End Function
+
+End Module

@@ -1,0 +1,25 @@
+Imports WelteRio
+Imports Xunit
+
+Public Class IsSameSubnetTests
+
+    <Fact>
+    Public Sub ComparesUnderBothMasks()
+        Assert.True(NetTools.IsSameSubnet("10.77.0.249", "255.255.255.248", "10.77.0.250", "255.255.255.248"))
+        Assert.False(NetTools.IsSameSubnet("10.77.0.249", "255.255.255.248", "10.77.0.241", "255.255.255.248"))
+        Assert.False(NetTools.IsSameSubnet("10.77.0.249", "255.255.255.248", "10.77.0.999", "255.255.255.248"))
+    End Sub
+
+End Class
+
+Public Class SerialTests
+
+    <Fact>
+    Public Sub SendWithoutAnOpenPortReturnsFalse()
+        Dim port As New Serial
+        Assert.False(port.Send("sRN DeviceIdent"))
+        Assert.True(port.Serial_Close())
+        Assert.False(port.Send(New Byte() {2, 3}))
+    End Sub
+
+End Class
