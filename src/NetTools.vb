@@ -290,7 +290,7 @@ Retry:
                                 .Ordernumber = oItem.Attributes(1).Value.ToString
                             Case "locationname"
                                 .LocationName = oItem.Attributes(1).Value.ToString
-                            Case "HasDHCPClient"
+                            Case "hasdhcpclient"
                                 .HAsDHCPclient = Boolean.Parse(oItem.Attributes(1).Value)
                             Case "dhcpclientenabled"
                                 ' Only the exact text "TRUE" counts as true. Attribute 2 holds the
@@ -305,7 +305,7 @@ Retry:
                 Return Nothing
             End Try
         End Function
-        Private Function Discovery_ChangeIPSettings(ByVal Device As Discovery_Device, ByVal IPaddress As String, ByVal SubnetMask As String) As Boolean
+        Public Function Discovery_ChangeIPSettings(ByVal Device As Discovery_Device, ByVal IPaddress As String, ByVal SubnetMask As String) As Boolean
             Dim Geluk As String = Nothing
             ' A device with a DHCP client also gets DHCPClientEnabled FALSE in the same telegram
             ' as the new address.
