@@ -8,6 +8,20 @@ Imports Xunit
 
 Module Helpers
 
+    ' The project's own test network (stubs/testnet).
+    Public Const HostIP As String = "10.77.0.249"
+    Public Const SensorIP As String = "10.77.0.250"
+    Public Const SensorMask As String = "255.255.255.248"
+
+    ''' <summary>
+    ''' Broadcasts and scans go out only inside stubs/testnet: elsewhere the test fails first.
+    ''' </summary>
+    Sub RequireTestNet()
+        Dim inside = NetworkInformation.NetworkInterface.GetAllNetworkInterfaces().Any(
+            Function(n) n.GetIPProperties().UnicastAddresses.Any(Function(a) a.Address.ToString() = HostIP))
+        If Not inside Then Throw New InvalidOperationException("run this test inside stubs/testnet")
+    End Sub
+
     ''' <summary>
     ''' Polls the condition every 20 ms for at most the given time.
     ''' </summary>
