@@ -410,6 +410,15 @@ Retry:
             End Get
         End Property
 
+        ReadOnly Property Netpopulation As AutoNet
+            Get
+                If Not _ThreadBusy Then
+                    Return _Netpopulation
+                End If
+                Return Nothing
+            End Get
+        End Property
+
         ReadOnly Property Busy As Boolean
             Get
                 Return _ThreadBusy
