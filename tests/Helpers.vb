@@ -34,9 +34,17 @@ Module Helpers
         Return condition()
     End Function
 
-    Function FreePort() As Integer
+    ''' <summary>
+    ''' A listener on a free loopback port.
+    ''' </summary>
+    Function Listen() As TcpListener
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
+        Return l
+    End Function
+
+    Function FreePort() As Integer
+        Dim l As TcpListener = Listen()
         Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
         Return port

@@ -7,8 +7,7 @@ Public Class TcpClientTests
 
     <Fact>
     Public Sub SendsEachFramingAndReceivesTheReply()
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
+        Dim listener As TcpListener = Listen()
         Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
         Dim client As New Ethernet.TCP_client
         Dim raised As Boolean = False
@@ -47,8 +46,7 @@ Public Class SocketClientTests
 
     <Fact>
     Public Sub SendsReceivesAndSeesThePeerClose()
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
+        Dim listener As TcpListener = Listen()
         Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
         Dim client As New Ethernet.Socket_Client
         Try
