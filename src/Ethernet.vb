@@ -1133,7 +1133,11 @@ Public Class Ethernet
             Dim ActiveClientTemp As New ConnectedClient
 
             Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
-            For Each cInfo As ConnectionInfo In Info.Connections
+            ' One update at a time, so the newest connection list is the one written last. The loop
+            ' walks a copy: dead connections are removed from the list itself, and other threads
+            ' add to it meanwhile.
+            SyncLock Info.Connections
+            For Each cInfo As ConnectionInfo In Info.Connections.ToArray
                 Try
                     'find out if the client was disconnected
                     Dim socket As Socket = cInfo.Client.Client
@@ -1183,6 +1187,7 @@ Public Class Ethernet
             _ActiveConnections = ActiveClientsTemp.Count
             ActiveClientArray = ActiveClientsTemp.ToArray
             _ActiveClients = ActiveClientsTemp
+            End SyncLock
             RaiseEvent ActiveClientsChanged()
 
         End Sub

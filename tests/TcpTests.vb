@@ -27,8 +27,7 @@ Public Class TcpClientTests
             Assert.Equal(New Byte() {2, 2, 2, 2, 0, 0, 0, 3, &H73, &H52, &H4E, &H73 Xor &H52 Xor &H4E}, ReadBytes(peer, 12))
 
             peer.GetStream().Write(Ascii("reply"), 0, 5)
-            Assert.True(WaitFor(Function() client.Available > 0))
-            Assert.True(raised)
+            Assert.True(WaitFor(Function() client.Available > 0 AndAlso raised))
             Assert.Equal("reply", client.Readavailable_string())
 
             Assert.True(client.Client_Disconnect())
@@ -85,8 +84,7 @@ Public Class TcpServerTests
         Dim portA As Integer = CType(a.Client.LocalEndPoint, IPEndPoint).Port
         Dim portB As Integer = CType(b.Client.LocalEndPoint, IPEndPoint).Port
         Try
-            Assert.True(WaitFor(Function() server.ActiveConnections = 2 AndAlso server.GetActiveClients.Length = 2))
-            Assert.True(changed >= 2)
+            Assert.True(WaitFor(Function() changed >= 2 AndAlso server.ActiveConnections = 2 AndAlso server.GetActiveClients.Length = 2))
             Dim ports = server.GetActiveClients.Select(Function(c) c.RemotePort).ToArray()
             Assert.Contains(portA, ports)
             Assert.Contains(portB, ports)
@@ -119,6 +117,27 @@ Public Class TcpServerTests
         Finally
             a.Close()
             b.Close()
+            server.Server_stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ListsClientsThatConnectTogether()
+        Dim server As New Ethernet.TCP_server
+        Dim changed As Integer = 0
+        AddHandler server.ActiveClientsChanged, Sub() Threading.Interlocked.Increment(changed)
+        Dim port As Integer = FreePort()
+        Assert.True(server.Server_start(port))
+        Dim clients = Enumerable.Range(0, 20).Select(Function(i) New TcpClient("127.0.0.1", port)).ToArray()
+        Try
+            ' Each accepted client refreshes the list and raises ActiveClientsChanged once.
+            Assert.True(WaitFor(Function() changed >= 20 AndAlso server.ActiveConnections = 20 AndAlso server.GetActiveClients.Length = 20))
+            Dim ports = server.GetActiveClients.Select(Function(c) c.RemotePort).ToArray()
+            Assert.All(clients, Sub(c) Assert.Contains(CType(c.Client.LocalEndPoint, IPEndPoint).Port, ports))
+        Finally
+            For Each c In clients
+                c.Close()
+            Next
             server.Server_stop()
         End Try
     End Sub
