@@ -26,8 +26,7 @@ Public Class UdpTests
             Assert.Equal(30701, remote.Port)
 
             peer.Send(Ascii("to local"), 8, "127.0.0.1", 30701)
-            Assert.True(WaitFor(Function() u.available > 0))
-            Assert.True(raised)
+            Assert.True(WaitFor(Function() u.available > 0 AndAlso raised))
             Assert.Equal("to local", u.Readavailable_string())
             peer.Send(New Byte() {9, 8}, 2, "127.0.0.1", 30701)
             Assert.True(WaitFor(Function() u.available > 0))
