@@ -5,7 +5,13 @@ Imports WelteRio
 
 Module Program
 
-    Function Main(ByVal args() As String) As Integer
+    ' Ends the process with Run's exit code at once: otherwise Mono may wait up to a minute at
+    ' shutdown for an idle thread-pool worker that ran the library's asynchronous callbacks.
+    Sub Main(ByVal args() As String)
+        Environment.Exit(Run(args))
+    End Sub
+
+    Function Run(ByVal args() As String) As Integer
         Dim command As String = If(args.Length > 0, String.Join(" ", args), "sRN DeviceIdent")
 
         Console.WriteLine("Discovering SICK sensors...")
