@@ -18,7 +18,6 @@ Public Class USB
     Private Shared SupportedDevices() As String = {"TiM"}
     Private Shared _isconnected As Boolean = False
 
-    Private Shared Retval As Byte()
     Shared Event NewDataAvailable()
 
     Private Shared MyUsbFinder As Object
@@ -43,8 +42,9 @@ Public Class USB
 
 
     Public Shared Function Readavailable() As Byte()
-        If CB.Count > 0 Then
-            CB.TryDequeue(Retval)
+        ' Each call dequeues into its own variable, so readers on other threads don't overwrite it.
+        Dim Retval As Byte() = Nothing
+        If CB.TryDequeue(Retval) Then
             Return Retval
         End If
         Return Nothing
@@ -53,8 +53,8 @@ Public Class USB
     'This will return all data in the circular buffer
     Public Shared Function Readavailable_string() As String
 
-        If CB.Count > 0 Then
-            CB.TryDequeue(Retval)
+        Dim Retval As Byte() = Nothing
+        If CB.TryDequeue(Retval) Then
             Return System.Text.Encoding.ASCII.GetString(Retval)
         End If
         Return Nothing
@@ -86,6 +86,13 @@ Public Class USB
             ' Find and open the usb device.
             MyUsbDevice = UsbDevice.OpenUsbDevice(MyUsbFinder)
 
+            ' A whole device (libusb) needs its configuration selected and interface #0 claimed
+            ' before any transfer; USB_Disconnect releases that interface again.
+            Dim wholeUsbDevice As IUsbDevice = TryCast(MyUsbDevice, IUsbDevice)
+            If Not wholeUsbDevice Is Nothing Then
+                wholeUsbDevice.SetConfiguration(1)
+                wholeUsbDevice.ClaimInterface(0)
+            End If
 
             'When dealing with multiple endpoints, be sure to split your pipe declarations
             writer = MyUsbDevice.OpenEndpointWriter(WriteEndpointID.Ep02)
@@ -102,8 +109,10 @@ Public Class USB
 
             Return True
         Catch ex As Exception
-            ' Any failure is thrown as this generic exception rather than returned as False.
-            Throw New Exception("Error opening device")
+            ' Any failure is thrown as this generic exception rather than returned as False, with
+            ' the cause inside. A device that was opened is closed again.
+            If MyUsbDevice IsNot Nothing Then MyUsbDevice.Close()
+            Throw New Exception("Error opening device", ex)
         End Try
     End Function
 
@@ -251,7 +260,11 @@ Public Class USB
                 Catch
                 End Try
             Next
+            mgmntObjCollection1.Dispose()
+            mgmntObjSearcher1.Dispose()
         Next
+        mgmntObjCollection.Dispose()
+        mgmntObjSearcher.Dispose()
         Return T.ToArray
     End Function
 

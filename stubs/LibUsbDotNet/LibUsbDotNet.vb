@@ -1,6 +1,7 @@
 ' Stand-in for the LibUsbDotNet package, which the NuGet registry here does not serve. It holds
 ' only the members WelteRio's USB class calls and hands the real work on to libusb-1.0 through
-' DllImport: open by VID/PID, claim interface 0, bulk transfers with timeouts.
+' DllImport: open by VID/PID, set the configuration, claim and release an interface, bulk
+' transfers with timeouts.
 Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports LibUsbDotNet.Main
@@ -16,6 +17,8 @@ Namespace LibUsbDotNet
         <DllImport(Lib1)> Friend Shared Sub libusb_exit(ByVal ctx As IntPtr)
         End Sub
         <DllImport(Lib1)> Friend Shared Function libusb_open_device_with_vid_pid(ByVal ctx As IntPtr, ByVal vid As UShort, ByVal pid As UShort) As IntPtr
+        End Function
+        <DllImport(Lib1)> Friend Shared Function libusb_set_configuration(ByVal handle As IntPtr, ByVal configuration As Integer) As Integer
         End Function
         <DllImport(Lib1)> Friend Shared Function libusb_claim_interface(ByVal handle As IntPtr, ByVal iface As Integer) As Integer
         End Function
@@ -34,11 +37,13 @@ Namespace LibUsbDotNet
     End Class
 
     Public Interface IUsbDevice
+        Function SetConfiguration(ByVal config As Byte) As Boolean
+        Function ClaimInterface(ByVal interfaceID As Integer) As Boolean
         Function ReleaseInterface(ByVal interfaceID As Integer) As Boolean
     End Interface
 
     ''' <summary>
-    ''' One opened device with interface 0 claimed.
+    ''' One opened whole device: its caller sets the configuration and claims an interface.
     ''' </summary>
     Public Class UsbDevice
         Implements IUsbDevice
@@ -63,8 +68,7 @@ Namespace LibUsbDotNet
         End Sub
 
         ''' <summary>
-        ''' Returns Nothing when no attached device has the finder's VID and PID, or when its
-        ''' interface 0 can't be claimed.
+        ''' Returns Nothing when no attached device has the finder's VID and PID.
         ''' </summary>
         Public Shared Function OpenUsbDevice(ByVal finder As UsbDeviceFinder) As UsbDevice
             Dim rc As Integer
@@ -79,12 +83,6 @@ Namespace LibUsbDotNet
             Dim handle As IntPtr = LibUsb.libusb_open_device_with_vid_pid(_Context, CUShort(finder.Vid), CUShort(finder.Pid))
             If handle = IntPtr.Zero Then
                 _LastErrorString = "Device not found"
-                Return Nothing
-            End If
-            rc = LibUsb.libusb_claim_interface(handle, 0)
-            If rc <> 0 Then
-                SetError(rc)
-                LibUsb.libusb_close(handle)
                 Return Nothing
             End If
             Return New UsbDevice(handle)
@@ -106,8 +104,19 @@ Namespace LibUsbDotNet
             Return reader
         End Function
 
+        Public Function SetConfiguration(ByVal config As Byte) As Boolean Implements IUsbDevice.SetConfiguration
+            Return Succeeded(LibUsb.libusb_set_configuration(_Handle, config))
+        End Function
+
+        Public Function ClaimInterface(ByVal interfaceID As Integer) As Boolean Implements IUsbDevice.ClaimInterface
+            Return Succeeded(LibUsb.libusb_claim_interface(_Handle, interfaceID))
+        End Function
+
         Public Function ReleaseInterface(ByVal interfaceID As Integer) As Boolean Implements IUsbDevice.ReleaseInterface
-            Dim rc As Integer = LibUsb.libusb_release_interface(_Handle, interfaceID)
+            Return Succeeded(LibUsb.libusb_release_interface(_Handle, interfaceID))
+        End Function
+
+        Private Shared Function Succeeded(ByVal rc As Integer) As Boolean
             If rc <> 0 Then SetError(rc)
             Return rc = 0
         End Function

@@ -3,8 +3,9 @@
  * calls, and only that. Built by stubs/Makefile as libusb-1.0.so.0; with its folder first on
  * LD_LIBRARY_PATH it is loaded instead of Debian's libusb.
  *
- * The one device: VID 19A2, PID 5001, interface 0, bulk OUT endpoint 0x02 and bulk IN
- * endpoint 0x81. What is written to 0x02 comes back from 0x81; a read with nothing pending
+ * The one device: VID 19A2, PID 5001, configuration 1 with interface 0, bulk OUT endpoint 0x02
+ * and bulk IN endpoint 0x81. Transfers need interface 0 claimed (LIBUSB_ERROR_NOT_FOUND
+ * otherwise). What is written to 0x02 comes back from 0x81; a read with nothing pending
  * ends with LIBUSB_ERROR_TIMEOUT after its timeout (0 waits for ever, as in libusb).
  */
 #include <errno.h>
@@ -26,13 +27,14 @@ enum {
 
 struct device {
     int open;
+    int claimed;
     unsigned char pending[65536];
     int count;
     pthread_mutex_t lock;
     pthread_cond_t changed;
 };
 
-static struct device sensor = { 0, {0}, 0, PTHREAD_MUTEX_INITIALIZER, PTHREAD_COND_INITIALIZER };
+static struct device sensor = { 0, 0, {0}, 0, PTHREAD_MUTEX_INITIALIZER, PTHREAD_COND_INITIALIZER };
 static int context;
 
 int libusb_init(void **ctx)
@@ -54,21 +56,37 @@ struct device *libusb_open_device_with_vid_pid(void *ctx, unsigned short vid, un
         return NULL;
     pthread_mutex_lock(&sensor.lock);
     sensor.open = 1;
+    sensor.claimed = 0;
     sensor.count = 0;
     pthread_mutex_unlock(&sensor.lock);
     return &sensor;
+}
+
+int libusb_set_configuration(struct device *dev, int configuration)
+{
+    if (!dev->open)
+        return LIBUSB_ERROR_NO_DEVICE;
+    return configuration == 1 ? LIBUSB_SUCCESS : LIBUSB_ERROR_NOT_FOUND;
 }
 
 int libusb_claim_interface(struct device *dev, int iface)
 {
     if (!dev->open)
         return LIBUSB_ERROR_NO_DEVICE;
-    return iface == 0 ? LIBUSB_SUCCESS : LIBUSB_ERROR_NOT_FOUND;
+    if (iface != 0)
+        return LIBUSB_ERROR_NOT_FOUND;
+    dev->claimed = 1;
+    return LIBUSB_SUCCESS;
 }
 
 int libusb_release_interface(struct device *dev, int iface)
 {
-    return libusb_claim_interface(dev, iface);
+    if (!dev->open)
+        return LIBUSB_ERROR_NO_DEVICE;
+    if (iface != 0 || !dev->claimed)
+        return LIBUSB_ERROR_NOT_FOUND;
+    dev->claimed = 0;
+    return LIBUSB_SUCCESS;
 }
 
 void libusb_close(struct device *dev)
@@ -96,7 +114,7 @@ int libusb_bulk_transfer(struct device *dev, unsigned char endpoint, unsigned ch
     int n, rc = LIBUSB_SUCCESS;
 
     *transferred = 0;
-    if (endpoint != EP_OUT && endpoint != EP_IN)
+    if ((endpoint != EP_OUT && endpoint != EP_IN) || !dev->claimed)
         return LIBUSB_ERROR_NOT_FOUND;
     clock_gettime(CLOCK_REALTIME, &deadline);
     deadline.tv_sec += timeout / 1000;
