@@ -101,12 +101,13 @@ Public Class Serial
         If SP IsNot Nothing Then
             SP.Close()
         End If
-
-        SP = New SerialPort(comport, Baudr, parity, databits, stopbits)
-        ' A threshold of 1 makes DataReceived fire as soon as any byte arrives.
-        SP.ReceivedBytesThreshold = 1
+        _SerialStarted = False
 
         Try
+            ' The constructor refuses an empty port name or Stopbits.none; that returns False too.
+            SP = New SerialPort(comport, Baudr, parity, databits, stopbits)
+            ' A threshold of 1 makes DataReceived fire as soon as any byte arrives.
+            SP.ReceivedBytesThreshold = 1
             SP.ReadTimeout = timeout
             SP.Open()
         Catch ex As Exception
@@ -131,10 +132,9 @@ Public Class Serial
         End If
         _SerialStarted = False
 
-        SP = New SerialPort(comport, Baudr, parity, databits, stopbits)
-        SP.ReceivedBytesThreshold = 1
-
         Try
+            SP = New SerialPort(comport, Baudr, parity, databits, stopbits)
+            SP.ReceivedBytesThreshold = 1
             SP.ReadTimeout = Timeout
             ' NewLine only affects ReadLine and WriteLine. The receive handler reads byte by byte.
             SP.NewLine = Chr(ReadTo)
@@ -212,10 +212,13 @@ RecieveData:
 FindHeader:
 
                 ' Bytes before the header are read and discarded. The header itself is consumed by
-                ' ReadByte, which is why it is queued again next.
+                ' ReadByte, which is why it is queued again next. A burst without the header
+                ' queues nothing.
+                Dim HeaderFound As Boolean = False
                 While SP.BytesToRead > 0
-                    If SP.ReadByte = HeaderBytes Then Exit While
+                    If SP.ReadByte = HeaderBytes Then HeaderFound = True : Exit While
                 End While
+                If Not HeaderFound Then Exit Sub
 
 
                 bufferQ.Enqueue(HeaderBytes)

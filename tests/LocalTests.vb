@@ -22,4 +22,12 @@ Public Class SerialTests
         Assert.False(port.Send(New Byte() {2, 3}))
     End Sub
 
+    <Fact>
+    Public Sub OpenWithSettingsTheConstructorRefusesReturnsFalse()
+        Dim port As New Serial
+        Assert.False(port.Serial_Open("", Serial.baudrate._9600, IO.Ports.Parity.None, Serial.databits._8, Serial.Stopbits.one, 500))
+        Assert.False(port.Serial_Open("COM1", Serial.baudrate._9600, IO.Ports.Parity.None, Serial.databits._8, Serial.Stopbits.none, 2, 3, 500))
+        Assert.False(port.ConnectionActive)
+    End Sub
+
 End Class
