@@ -43,14 +43,15 @@ Public Class NetTools
         Dim Address_Array(5) As Byte
         Dim length As Integer = Address_Array.Length
         Dim Result As Integer = NativeMethods.IPHelper.SendARP(longAddress, 0, Address_Array, length)
+        ' An address that does not answer gives Nothing, not an all-zero MAC.
         If Result = NativeMethods.IPHelper.NO_ERROR Then
             Return New PhysicalAddress(Address_Array).ToString()
         Else
-            Return New PhysicalAddress(Address_Array).ToString()
+            Return Nothing
         End If
     End Function
     Public Shared Function Resolve_IP2MAC(ByVal address As String) As String
-        Return Resolve_IP2MAC(IPAddress.Parse(address)).ToString
+        Return Resolve_IP2MAC(IPAddress.Parse(address))
     End Function
     Public Shared Function IsSameSubnet(ByVal IPHost As String, ByVal SubnetHost As String, ByVal IPGuest As String, ByVal SubnetGuest As String) As Boolean
         Try
@@ -155,8 +156,7 @@ Retry:
                         ' Only replies whose first byte is &H90 are parsed.
                         If returnbyte(0) = &H90 Then
                             Try
-                                ' When parsing fails, R is Nothing. Reading R.MAC then throws, and
-                                ' the empty Catch drops that reply.
+                                ' When parsing fails, R is Nothing and that reply is dropped.
                                 R = Discovery_ConvertBytesToDevice(System.Text.Encoding.ASCII.GetString(returnbyte))
                                 doubledevice = False
 
@@ -168,7 +168,7 @@ Retry:
                                         If x.MAC = R.MAC Then doubledevice = True
                                     Next
                                 End If
-                                If doubledevice = False Then
+                                If doubledevice = False AndAlso R IsNot Nothing Then
                                     RaiseEvent AutoDiscovery_Progress_Changed(a)
                                     AutoDiscovery_Status = "Device found Converting"
 
@@ -470,12 +470,12 @@ Retry:
             AutoPopulate_NetWork_Status = "Resolving online IP's"
             RaiseEvent AutoPopulate_NetWork_Status_Changed(75)
             ret.Offline = IPpop.Offline
-            ' AutoPopulate_NetWork_Completed is raised before _ThreadBusy is cleared. Inside that
-            ' handler OnlineIPs and OfflineIPs therefore still return Nothing.
+            ' _ThreadBusy is cleared before AutoPopulate_NetWork_Completed is raised, so the
+            ' handler can read OnlineIPs, OfflineIPs and Netpopulation.
             ret.Online = ResolveIPs(IPpop.Online)
             _Netpopulation = ret
-            RaiseEvent AutoPopulate_NetWork_Completed()
             _ThreadBusy = False
+            RaiseEvent AutoPopulate_NetWork_Completed()
             _AutoPopulate_NetWork_ProcentCompleted = 100
             AutoPopulate_NetWork_Status = "Done"
             RaiseEvent AutoPopulate_NetWork_Status_Changed(100)
@@ -486,19 +486,20 @@ Retry:
             OnlineIP = New Concurrent.ConcurrentQueue(Of String)
             OfflineIP = New Concurrent.ConcurrentQueue(Of String)
             Dim ip As IPAddress = Nothing
+            Dim ICMPthreads As New List(Of Thread)
             'ping
             For i = 0 To IPnumbers.Length - 1
                 ' Strings that are not valid IP addresses are skipped without a ping thread.
                 If IPAddress.TryParse(IPnumbers(i), ip) Then
                     Dim ICMPthread As Thread = New Thread(AddressOf Ping)
                     ICMPthread.Start(IPnumbers(i))
-                    If i = IPnumbers.Length - 1 Then
-                        ' Only the last ping thread is joined, for at most 500 ms, and each ping
-                        ' waits up to 100 ms. Pings still running after that wait are missing from
-                        ' both the online and offline lists.
-                        ICMPthread.Join(500)
-                    End If
+                    ICMPthreads.Add(ICMPthread)
                 End If
+            Next
+            ' Every ping thread is joined, and each ping waits up to 100 ms, so every address ends
+            ' up in the online or the offline list.
+            For Each ICMPthread In ICMPthreads
+                ICMPthread.Join()
             Next
 
             Dim ret As New IPpopulation
@@ -511,6 +512,7 @@ Retry:
         Private Shared Sub Ping(ByVal IP As String)
             Dim myPing As New Ping()
             Dim reply As PingReply = myPing.Send(IP, 100)
+            myPing.Dispose()
             If reply.Status = IPStatus.Success Then
                 OnlineIP.Enqueue(IP)
             Else
@@ -591,11 +593,11 @@ Retry:
                         Work.Enqueue(AddressArray(a))
 
                     Else
-                        ' Candidates run from 0 to 254, so 255 is never produced. 0 is skipped in
-                        ' the first and last octet. Example: octet 37 with mask octet 240 gives 37
-                        ' And 240 = 32, so i = 32 to 47 match, which is 16 values.
-                        For i = 0 To 254
-                            If ((a = 0 Or a = 3) And i = 0) = False Then
+                        ' Candidates run from 0 to 255. 0 and 255 are skipped in the first and last
+                        ' octet. Example: octet 37 with mask octet 240 gives 37 And 240 = 32, so
+                        ' i = 32 to 47 match, which is 16 values.
+                        For i = 0 To 255
+                            If ((a = 0 Or a = 3) And (i = 0 Or i = 255)) = False Then
                                 IPAddressNumber = (i And SubnetArray(a))
                                 SubnetNumber = (AddressArray(a) And SubnetArray(a))
                                 If IPAddressNumber = SubnetNumber Then Work.Enqueue(i)
@@ -629,11 +631,12 @@ Retry:
         End Function
 
         Private Shared Function ResolveIPs(ByVal IPnumbers() As String) As NetInfo()
-            ' The result has one slot per input address, in the same order.
+            ' The result has one slot per input address, in the same order. The slot of an
+            ' address whose MAC can't be resolved stays Nothing.
             Dim ret(IPnumbers.Length - 1) As NetInfo
             Dim curMac As String = Nothing
             For i = 0 To IPnumbers.Length - 1
-                Dim MAC As String = Resolve_IP2MAC(IPnumbers(i)).ToString
+                Dim MAC As String = Resolve_IP2MAC(IPnumbers(i))
                 If IsNothing(MAC) = False Then
                     ' This relies on PhysicalAddress.ToString giving twelve hex digits with no
                     ' separators. Example: "0006771A2B3C" becomes "00:06:77:1A:2B:3C" and then

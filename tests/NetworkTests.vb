@@ -65,6 +65,16 @@ Public Class DiscoveryTests
 
     <Fact>
     Public Sub FindsTheSensorOnce()
+        ' A reply that does not parse, already waiting on port 30718, is passed over.
+        Dim u As New Ethernet.UDP
+        Assert.True(u.UDP_open(30718, 30718))
+        While u.Readavailable() IsNot Nothing
+        End While
+        Using peer As New UdpClient()
+            peer.Send(New Byte() {&H90, 0, 0, 0}, 4, "127.0.0.1", 30718)
+        End Using
+        Assert.True(WaitFor(Function() u.available > 0))
+
         Dim sensor = Assert.Single(Discover(askAgain:=True).AutoDiscovery_Get_found_Devices)
         Assert.Equal("00:06:77:0A:1B:02", sensor.MAC)
         Assert.Equal(SensorIP, sensor.IPaddress)

@@ -8,16 +8,15 @@ Public Class NetPopulationTests
     <Fact>
     Public Sub ScansTheSubnetAndNamesTheSensor()
         RequireTestNet()
-        Dim completed As Boolean = False
+        Dim onlineAtCompletion As String() = Nothing
         Dim population As New NetTools.NetPopulation
-        AddHandler population.AutoPopulate_NetWork_Completed, Sub() completed = True
-        Assert.True(WaitFor(Function() Not population.Busy, 15000))
-        Assert.True(completed)
+        AddHandler population.AutoPopulate_NetWork_Completed, Sub() onlineAtCompletion = population.OnlineIPs
+        Assert.True(WaitFor(Function() onlineAtCompletion IsNot Nothing AndAlso Not population.Busy, 15000))
 
+        Assert.Equal(New String() {SensorIP}, onlineAtCompletion)
         Assert.Equal(New String() {SensorIP}, population.OnlineIPs)
-        ' Only the last ping is waited for, so an address with no host may be missing here.
-        Assert.NotEmpty(population.OfflineIPs)
-        Assert.All(population.OfflineIPs, Sub(ip) Assert.Contains(ip, {"10.77.0.248", "10.77.0.251", "10.77.0.252", "10.77.0.253", "10.77.0.254"}))
+        Assert.Equal(New String() {"10.77.0.248", "10.77.0.251", "10.77.0.252", "10.77.0.253", "10.77.0.254"},
+                     population.OfflineIPs.OrderBy(Function(ip) ip))
         Dim sensor = Assert.Single(population.Netpopulation.Online)
         Assert.Equal(SensorIP, sensor.IPaddress)
         Assert.Equal("SICK_0A:1B:02", sensor.MACaddress)
@@ -33,7 +32,7 @@ Public Class ResolveTests
         RequireTestNet()
         Assert.Equal("0006770A1B02", NetTools.Resolve_IP2MAC(SensorIP))
         Assert.Equal("0006770A1B02", NetTools.Resolve_IP2MAC(IPAddress.Parse(SensorIP)))
-        Assert.Equal("000000000000", NetTools.Resolve_IP2MAC("10.77.0.254"))
+        Assert.Null(NetTools.Resolve_IP2MAC("10.77.0.254"))
     End Sub
 
 End Class
