@@ -161,13 +161,14 @@ Public Class Ethernet
                 ' There might be more data, so store the data received so far.
                 state.sb.Append(ASCIIEncoding.ASCII.GetString(state.buffer, 0, bytesRead))
 
-                ' Get the rest of the data.
-                client.BeginReceive(state.buffer, 0, StateObject.BufferSize, 0, New AsyncCallback(AddressOf ReceiveCallback), state)
                 ' ReDim allocates a new array for every read, so chunks already queued keep their
                 ' contents.
                 ReDim DataBuff(bytesRead - 1)
                 Array.Copy(state.buffer, DataBuff, bytesRead)
                 Me.AddData(DataBuff)
+                ' Get the rest of the data. The next receive starts only once this chunk is
+                ' copied out of the shared buffer.
+                client.BeginReceive(state.buffer, 0, StateObject.BufferSize, 0, New AsyncCallback(AddressOf ReceiveCallback), state)
             Else
                 ' All the data has arrived; put it in response.
                 If state.sb.Length > 1 Then
@@ -322,9 +323,10 @@ Public Class Ethernet
                 If pr.Status <> IPStatus.Success Then
                     Return False
                 End If
-                ' The constructor catches its own connect failure. AwaitData then does nothing,
-                ' because no stream was opened.
+                ' The constructor catches its own connect failure and leaves the stream Nothing
+                ' and the active flag False.
                 _Connection = New ConnectionInfo(IP, port, AddressOf InvokeAppendOutput)
+                If _Connection.Stream Is Nothing Then Return False
                 _Connection.AwaitData()
                 _ConnectionActive = True
                 Return True
@@ -354,6 +356,7 @@ Public Class Ethernet
                 ' IPAddress.Parse accepts only a literal address. A host name throws here, and the
                 ' Catch returns False.
                 _Connection = New ConnectionInfo(System.Net.IPAddress.Parse(IP), port, AddressOf InvokeAppendOutput)
+                If _Connection.Stream Is Nothing Then Return False
                 _Connection.AwaitData()
                 _ConnectionActive = True
                 Return True
@@ -397,9 +400,9 @@ Public Class Ethernet
 
         Public Function SendString(ByVal Message As String) As Boolean
             Try
-                ' Returns True whenever nothing throws, even when the connection is down and
-                ' nothing was written. When _Connection is Nothing, the Else branch dereferences
-                ' it and the Catch returns False.
+                ' Returns False when the connection is down and nothing was written. When
+                ' _Connection is Nothing, the Else branch dereferences it and the Catch returns
+                ' False.
                 If _Connection IsNot Nothing AndAlso _Connection.Client.Connected AndAlso _Connection.Stream IsNot Nothing Then
                     Dim bytesToWrite() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(Message)
                     _Connection.Stream.Write(bytesToWrite, 0, bytesToWrite.Length)
@@ -407,6 +410,7 @@ Public Class Ethernet
                     If _Connection.Client.Connected = False Then
                         _ConnectionActive = False
                     End If
+                    Return False
                 End If
                 Return True
             Catch
@@ -449,6 +453,7 @@ Public Class Ethernet
                     If _Connection.Client.Connected = False Then
                         _ConnectionActive = False
                     End If
+                    Return False
                 End If
                 Return True
             Catch
@@ -471,6 +476,7 @@ Public Class Ethernet
                     If _Connection.Client.Connected = False Then
                         _ConnectionActive = False
                     End If
+                    Return False
                 End If
                 Return True
             Catch
@@ -515,6 +521,7 @@ Public Class Ethernet
                     If _Connection.Client.Connected = False Then
                         _ConnectionActive = False
                     End If
+                    Return False
                 End If
                 Return True
             Catch
@@ -561,13 +568,13 @@ Public Class Ethernet
         End Function
 
         ''' <summary>
-        ''' The checksum is the XOR of every payload byte, so 01 02 04 gives 07. Payloads of zero,
-        ''' one or two bytes always return 0. The result is also left in the CRC field.
+        ''' The checksum is the XOR of every payload byte, so 01 02 04 gives 07. An empty payload
+        ''' returns 0. The result is also left in the CRC field.
         ''' </summary>
         Private Function Calc_CRC(ByVal Bytes() As Byte) As Byte
-            If Bytes.Length > 2 Then
-                CRC = Bytes(0) Xor Bytes(1)
-                For n As Integer = 2 To Bytes.Length - 1
+            If Bytes.Length > 0 Then
+                CRC = Bytes(0)
+                For n As Integer = 1 To Bytes.Length - 1
                     CRC = CRC Xor Bytes(n)
                 Next
                 Return CRC
@@ -653,7 +660,8 @@ Public Class Ethernet
 
             ''' <summary>
             ''' Clears the buffer and starts one asynchronous read. DoReadData starts the next read
-            ''' itself, so the loop runs until the stream is cleared or a read fails.
+            ''' itself, so the loop runs until the stream is cleared, the device closes the
+            ''' connection or a read fails.
             ''' </summary>
             Public Sub AwaitData()
                 If _Stream IsNot Nothing Then
@@ -689,8 +697,12 @@ Public Class Ethernet
                             Dim _ReadBytes(info._LastReadLength - 1) As Byte
                             Array.Copy(info._Buffer, _ReadBytes, info._LastReadLength)
                             info._AppendMethod.Invoke(_ReadBytes)
+                            info.AwaitData()
+                        Else
+                            ' A read of zero bytes means the device closed the connection. The
+                            ' shared active flag is cleared, and no further read is started.
+                            _ConnectionActive = False
                         End If
-                        info.AwaitData()
                     End If
                 Catch ex As Exception
                     ' -1 marks a failed read. The shared active flag is cleared, and no further
@@ -823,14 +835,14 @@ Public Class Ethernet
                 If _Listener Is Nothing Then
                     _Listener = New TcpListener(IPAddress.Any, Port)
                     _Listener.Start()
-                    ListenForNewClient()
 
                     Try
                         Trace.WriteLine("test start initial loop")
                         ' DoMonitorConnections takes no parameter. The MonitorInfo passed here is
                         ' reached through _ConnectionMontior.AsyncState by the monitor, the accept
-                        ' callback, Server_Send and UpdateActiveConnections. LongRunning asks the
-                        ' scheduler for a dedicated thread for the endless poll loop.
+                        ' callback, Server_Send and UpdateActiveConnections, so accepting starts
+                        ' only after the task is assigned. LongRunning asks the scheduler for a
+                        ' dedicated thread for the endless poll loop.
                         _ConnectionMontior = New Task(AddressOf DoMonitorConnections,
                                                      New MonitorInfo(_Listener, _Connections),
                                                      TaskCreationOptions.LongRunning)
@@ -838,15 +850,21 @@ Public Class Ethernet
                     Catch ex As Exception
                         Trace.WriteLine(ex)
                     End Try
+                    ListenForNewClient()
                     _ServerActive = True
                     Return True
                 Else
                     If RebootServer Then
                         Try
+                            ' The running monitor is cancelled and its listener stopped, which
+                            ' frees the port; that monitor then closes the old clients. The new
+                            ' monitor gets a connection list of its own.
+                            DirectCast(_ConnectionMontior.AsyncState, MonitorInfo).Cancel = True
+                            _Listener.Stop()
+                            _Connections = New List(Of ConnectionInfo)
                             _Listener = Nothing
                             _Listener = New TcpListener(IPAddress.Any, Port)
                             _Listener.Start()
-                            ListenForNewClient()
                             Try
                                 Trace.WriteLine("test rebootserver loop")
                                 _ConnectionMontior = New Task(AddressOf DoMonitorConnections,
@@ -856,6 +874,7 @@ Public Class Ethernet
                             Catch ex As Exception
                                 Trace.WriteLine(ex)
                             End Try
+                            ListenForNewClient()
                             Return True
                         Catch
                             Return False
@@ -904,13 +923,16 @@ Public Class Ethernet
                 Dim dataToSend() As Byte = Text.ASCIIEncoding.ASCII.GetBytes(message)
 
                 Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
-                For Each cInfo As ConnectionInfo In Info.Connections
-                    If cInfo.Client.Connected Then
-                        cInfo.Client.GetStream().Write(dataToSend, 0, dataToSend.Length)
-                    Else
+                ' The lock keeps an accepted client from being added while the loop runs.
+                SyncLock Info.Connections
+                    For Each cInfo As ConnectionInfo In Info.Connections
+                        If cInfo.Client.Connected Then
+                            cInfo.Client.GetStream().Write(dataToSend, 0, dataToSend.Length)
+                        Else
 
-                    End If
-                Next
+                        End If
+                    Next
+                End SyncLock
             Else 'use of specified client (sending targeted is faster)
                 Dim dataToSend() As Byte = Text.ASCIIEncoding.ASCII.GetBytes(message)
 
@@ -932,13 +954,15 @@ Public Class Ethernet
             ' Same rule as the string overload: RemotePort 0 sends to every connected client.
             If Cl.RemotePort = 0 Then 'not specified client use post all data
                 Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
-                For Each cInfo As ConnectionInfo In Info.Connections
-                    If cInfo.Client.Connected Then
-                        cInfo.Client.GetStream().Write(message, 0, message.Length)
-                    Else
+                SyncLock Info.Connections
+                    For Each cInfo As ConnectionInfo In Info.Connections
+                        If cInfo.Client.Connected Then
+                            cInfo.Client.GetStream().Write(message, 0, message.Length)
+                        Else
 
-                    End If
-                Next
+                        End If
+                    Next
+                End SyncLock
             Else
                 Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
                 Dim Index As Integer = _ActiveClients.IndexOf(Cl)
@@ -963,10 +987,14 @@ Public Class Ethernet
         ''' </summary>
         Private Sub DoAcceptClient(ByVal result As IAsyncResult)
             Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
-            If Info.Listener IsNot Nothing AndAlso Not Info.Cancel Then
+            ' The accept of a listener that a restart replaced completes when that listener stops;
+            ' it belongs to no running monitor.
+            If Info.Listener Is DirectCast(result.AsyncState, ConnectionInfo).Listener AndAlso Not Info.Cancel Then
                 Dim connectionInfo = DirectCast(result.AsyncState, ConnectionInfo)
                 connectionInfo.AcceptClient(result)
-                Info.Connections.Add(connectionInfo)
+                SyncLock Info.Connections
+                    Info.Connections.Add(connectionInfo)
+                End SyncLock
                 ' Accepting again right away lets the next client connect while this one is being
                 ' set up.
                 ListenForNewClient()
@@ -1034,9 +1062,13 @@ Public Class Ethernet
 
                     Try
                         Dim closedConnectionsList As New List(Of ConnectionInfo)()
+                        ' The pass walks a copy, because clients are added to the list meanwhile.
+                        Dim Connections() As ConnectionInfo
+                        SyncLock Info.Connections
+                            Connections = Info.Connections.ToArray
+                        End SyncLock
 
-
-                        For Each cInfo As ConnectionInfo In Info.Connections
+                        For Each cInfo As ConnectionInfo In Connections
                             Try
 
                                 ' RemoteEndPoint is read before the Connected check. A socket that
@@ -1053,10 +1085,13 @@ Public Class Ethernet
 
 
                                         ' Everything queued so far for this connection is taken at
-                                        ' once. Message boundaries from the peer are not kept.
-                                        While cInfo.DataQueue.Count > 0
-                                            DataList.Add(cInfo.DataQueue.Dequeue)
-                                        End While
+                                        ' once. Message boundaries from the peer are not kept. The
+                                        ' read callback fills the queue under the same lock.
+                                        SyncLock cInfo.DataQueue
+                                            While cInfo.DataQueue.Count > 0
+                                                DataList.Add(cInfo.DataQueue.Dequeue)
+                                            End While
+                                        End SyncLock
 
 
                                         'dump this data in a callback or in a buffer here. Needs to be smart for multi client scenario.
@@ -1069,8 +1104,6 @@ Public Class Ethernet
                                             message.Message = DataList.ToArray
                                             AddData(message)
                                         End If
-
-                                        cInfo.AwaitData()
 
                                     Else
 
@@ -1089,10 +1122,12 @@ Public Class Ethernet
                         ' Closed connections are removed only after the For Each ends, because
                         ' changing a List while enumerating it throws InvalidOperationException.
                         If closedConnectionsList.Count > 0 Then
-                            Do While closedConnectionsList.Count > 0
-                                Info.Connections.Remove(closedConnectionsList(0))
-                                closedConnectionsList.RemoveAt(0)
-                            Loop
+                            SyncLock Info.Connections
+                                Do While closedConnectionsList.Count > 0
+                                    Info.Connections.Remove(closedConnectionsList(0))
+                                    closedConnectionsList.RemoveAt(0)
+                                Loop
+                            End SyncLock
                             UpdateActiveConnections()
                         End If
 
@@ -1276,12 +1311,19 @@ Public Class Ethernet
                         End If
 
                         ' Copies the bytes of this read into the connection's queue, which the
-                        ' monitor task drains. A read of zero bytes adds nothing, but another read
-                        ' is still started.
-                        For n As Integer = 0 To _LastReadLength - 1
-                            Info._DataQueue.Enqueue(Info._Buffer(n))
-                        Next
-                        Info.AwaitData()
+                        ' monitor task drains under the same lock.
+                        SyncLock Info._DataQueue
+                            For n As Integer = 0 To _LastReadLength - 1
+                                Info._DataQueue.Enqueue(Info._Buffer(n))
+                            Next
+                        End SyncLock
+                        If Info._LastReadLength > 0 Then
+                            Info.AwaitData()
+                        Else
+                            ' A read of zero bytes means the peer closed the connection. The client
+                            ' is closed, so the monitor sees it as disconnected and drops it.
+                            Info.Client.Close()
+                        End If
                     Else
                         ' The stream is missing or unreadable, so the client is closed. The
                         ' monitor then sees it as disconnected and drops it.

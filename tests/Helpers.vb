@@ -65,6 +65,20 @@ Module Helpers
         Return buffer
     End Function
 
+    ''' <summary>
+    ''' Writes 200 numbered pieces, pausing briefly after every tenth; returns the text sent.
+    ''' </summary>
+    Function WriteInPieces(ByVal peer As TcpClient) As String
+        Dim sent As String = ""
+        For i = 0 To 199
+            Dim piece As String = i.ToString("D3") & ";"
+            peer.GetStream().Write(Ascii(piece), 0, piece.Length)
+            sent &= piece
+            If i Mod 10 = 0 Then Threading.Thread.Sleep(2)
+        Next
+        Return sent
+    End Function
+
     Function Ascii(ByVal s As String) As Byte()
         Return Text.Encoding.ASCII.GetBytes(s)
     End Function

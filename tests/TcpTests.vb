@@ -14,6 +14,10 @@ Public Class TcpClientTests
         AddHandler client.NewDataAvailable, Sub() raised = True
         Try
             Assert.False(client.SendString("sRN DeviceIdent"))
+            ' A port that refuses the connection is reported, and nothing is sent.
+            Assert.False(client.Client_Connect("127.0.0.1", FreePort()))
+            Assert.False(client.ConnectionActive)
+            Assert.False(client.SendString("sRN DeviceIdent"))
 
             Assert.True(client.Client_Connect("127.0.0.1", port))
             Dim peer As TcpClient = listener.AcceptTcpClient()
@@ -34,7 +38,13 @@ Public Class TcpClientTests
             Assert.False(client.ConnectionActive)
             peer.ReceiveTimeout = 2000
             Assert.Equal(0, peer.GetStream().Read(New Byte(0) {}, 0, 1))
+
+            ' The sensor closing its side ends the connection.
+            Assert.True(client.Client_Connect("127.0.0.1", port))
+            listener.AcceptTcpClient().Close()
+            Assert.True(WaitFor(Function() Not client.ConnectionActive))
         Finally
+            client.Client_Disconnect()
             listener.Stop()
         End Try
     End Sub
@@ -59,6 +69,17 @@ Public Class SocketClientTests
             peer.GetStream().Write(Ascii("pong"), 0, 4)
             Assert.True(WaitFor(Function() client.Available > 0))
             Assert.Equal(Ascii("pong"), client.Readavailable())
+
+            ' A stream sent in many small writes arrives whole and in order.
+            Dim sent As String = WriteInPieces(peer)
+            Dim received As String = ""
+            Assert.True(WaitFor(Function()
+                                    While client.Available > 0
+                                        received &= client.Readavailable_string()
+                                    End While
+                                    Return received.Length >= sent.Length
+                                End Function))
+            Assert.Equal(sent, received)
 
             peer.Close()
             Assert.True(WaitFor(Function() Not CBool(client.IsConnected)))
@@ -100,6 +121,17 @@ Public Class TcpServerTests
             Assert.Equal(portB, second.port)
             Assert.Equal(Ascii("from b"), second.Message)
 
+            ' A stream sent in many small writes arrives whole and in order.
+            Dim sent As String = WriteInPieces(a)
+            Dim received As String = ""
+            Assert.True(WaitFor(Function()
+                                    While server.available > 0
+                                        received &= server.Readavailable_string()
+                                    End While
+                                    Return received.Length >= sent.Length
+                                End Function))
+            Assert.Equal(sent, received)
+
             server.Server_Send("all")
             Assert.Equal(Ascii("all"), ReadBytes(a, 3))
             Assert.Equal(Ascii("all"), ReadBytes(b, 3))
@@ -134,10 +166,42 @@ Public Class TcpServerTests
             Assert.True(WaitFor(Function() changed >= 20 AndAlso server.ActiveConnections = 20 AndAlso server.GetActiveClients.Length = 20))
             Dim ports = server.GetActiveClients.Select(Function(c) c.RemotePort).ToArray()
             Assert.All(clients, Sub(c) Assert.Contains(CType(c.Client.LocalEndPoint, IPEndPoint).Port, ports))
+
+            ' Clients that close are dropped from the list.
+            For Each c In clients.Take(5)
+                c.Close()
+            Next
+            Assert.True(WaitFor(Function() server.ActiveConnections = 15 AndAlso server.GetActiveClients.Length = 15))
         Finally
             For Each c In clients
                 c.Close()
             Next
+            server.Server_stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RestartsOnItsPort()
+        Dim server As New Ethernet.TCP_server
+        Dim port As Integer = FreePort()
+        Assert.True(server.Server_start(port))
+        Dim old As New TcpClient("127.0.0.1", port)
+        Dim client As TcpClient = Nothing
+        Try
+            Assert.True(WaitFor(Function() server.ActiveConnections = 1))
+            Assert.True(server.Server_start(port))
+            old.ReceiveTimeout = 2000
+            Assert.Equal(0, old.GetStream().Read(New Byte(0) {}, 0, 1))
+
+            client = New TcpClient("127.0.0.1", port)
+            Dim clientPort As Integer = CType(client.Client.LocalEndPoint, IPEndPoint).Port
+            Assert.True(WaitFor(Function() server.GetActiveClients IsNot Nothing AndAlso server.GetActiveClients.Length = 1 AndAlso server.GetActiveClients(0).RemotePort = clientPort))
+            client.GetStream().Write(Ascii("again"), 0, 5)
+            Assert.True(WaitFor(Function() server.available = 1))
+            Assert.Equal("again", server.Readavailable_string())
+        Finally
+            old.Close()
+            If client IsNot Nothing Then client.Close()
             server.Server_stop()
         End Try
     End Sub
