@@ -66,9 +66,10 @@ Module Helpers
     End Function
 
     ''' <summary>
-    ''' Writes 200 numbered pieces, pausing briefly after every tenth; returns the text sent.
+    ''' Writes 200 numbered pieces from the peer, pausing briefly after every tenth, and checks
+    ''' that what read takes out of the receiver arrives whole and in order.
     ''' </summary>
-    Function WriteInPieces(ByVal peer As TcpClient) As String
+    Sub AssertArrivesWhole(ByVal peer As TcpClient, ByVal available As Func(Of Integer), ByVal read As Func(Of String))
         Dim sent As String = ""
         For i = 0 To 199
             Dim piece As String = i.ToString("D3") & ";"
@@ -76,8 +77,15 @@ Module Helpers
             sent &= piece
             If i Mod 10 = 0 Then Threading.Thread.Sleep(2)
         Next
-        Return sent
-    End Function
+        Dim received As String = ""
+        Assert.True(WaitFor(Function()
+                                While available() > 0
+                                    received &= read()
+                                End While
+                                Return received.Length >= sent.Length
+                            End Function))
+        Assert.Equal(sent, received)
+    End Sub
 
     Function Ascii(ByVal s As String) As Byte()
         Return Text.Encoding.ASCII.GetBytes(s)

@@ -71,15 +71,7 @@ Public Class SocketClientTests
             Assert.Equal(Ascii("pong"), client.Readavailable())
 
             ' A stream sent in many small writes arrives whole and in order.
-            Dim sent As String = WriteInPieces(peer)
-            Dim received As String = ""
-            Assert.True(WaitFor(Function()
-                                    While client.Available > 0
-                                        received &= client.Readavailable_string()
-                                    End While
-                                    Return received.Length >= sent.Length
-                                End Function))
-            Assert.Equal(sent, received)
+            AssertArrivesWhole(peer, Function() client.Available, Function() client.Readavailable_string())
 
             peer.Close()
             Assert.True(WaitFor(Function() Not CBool(client.IsConnected)))
@@ -122,15 +114,7 @@ Public Class TcpServerTests
             Assert.Equal(Ascii("from b"), second.Message)
 
             ' A stream sent in many small writes arrives whole and in order.
-            Dim sent As String = WriteInPieces(a)
-            Dim received As String = ""
-            Assert.True(WaitFor(Function()
-                                    While server.available > 0
-                                        received &= server.Readavailable_string()
-                                    End While
-                                    Return received.Length >= sent.Length
-                                End Function))
-            Assert.Equal(sent, received)
+            AssertArrivesWhole(a, Function() server.available, Function() server.Readavailable_string())
 
             server.Server_Send("all")
             Assert.Equal(Ascii("all"), ReadBytes(a, 3))
