@@ -23,11 +23,11 @@ Public Class Ethernet
     ''' <summary>
     ''' This is the local port the UdpClient binds to in InitializeEP.
     ''' </summary>
-    Private Shared Send As Integer = 30718
+    Private Shared ListenPort As Integer = 30718
     ''' <summary>
     ''' This is the destination port broadcasts are sent to.
     ''' </summary>
-    Private Shared Recieve As Integer = 30719
+    Private Shared BroadcastPort As Integer = 30719
 
     ''' <summary>
     ''' Use of TCP is recommended. This class uses classic network sockets and is vulnarable to issues with timeout.
@@ -346,8 +346,6 @@ Public Class Ethernet
 
         Public Function Client_Connect(ByVal IP As String, ByVal port As Integer) As Boolean
             Try
-                Dim i As System.Net.IPAddress = Nothing
-                System.Net.IPAddress.TryParse(IP, i)
                 P = New NetworkInformation.Ping
                 pr = P.Send(IP)
                 If pr.Status <> IPStatus.Success Then
@@ -384,10 +382,9 @@ Public Class Ethernet
         End Function
 
         Private Sub InvokeAppendOutput(ByVal message() As Byte)
-            ' Invoke runs AppendOutput synchronously. The queue is filled and NewDataAvailable is
-            ' raised on the thread that completed the read, not the caller's thread.
-            Dim del As New Action(Of Byte())(AddressOf AppendOutput)
-            del.Invoke(message)
+            ' The queue is filled and NewDataAvailable is raised on the thread that completed the
+            ' read, not the caller's thread.
+            AppendOutput(message)
         End Sub
 
 
@@ -470,8 +467,7 @@ Public Class Ethernet
         Public Function SendString(ByVal Message As Byte()) As Boolean
             Try
                 If _Connection IsNot Nothing AndAlso _Connection.Client.Connected AndAlso _Connection.Stream IsNot Nothing Then
-                    Dim bytesToWrite() As Byte = Message
-                    _Connection.Stream.Write(bytesToWrite, 0, bytesToWrite.Length)
+                    _Connection.Stream.Write(Message, 0, Message.Length)
                 Else
                     If _Connection.Client.Connected = False Then
                         _ConnectionActive = False
@@ -730,7 +726,7 @@ Public Class Ethernet
         Private _ActiveClients As New List(Of ConnectedClient)
         Private _Listener As TcpListener
         Private _Connections As New List(Of ConnectionInfo)
-        Private _ConnectionMontior As Task
+        Private _ConnectionMonitor As Task
 
 
         Public ReadOnly Property ActiveConnections() As Integer
@@ -839,14 +835,14 @@ Public Class Ethernet
                     Try
                         Trace.WriteLine("test start initial loop")
                         ' DoMonitorConnections takes no parameter. The MonitorInfo passed here is
-                        ' reached through _ConnectionMontior.AsyncState by the monitor, the accept
+                        ' reached through _ConnectionMonitor.AsyncState by the monitor, the accept
                         ' callback, Server_Send and UpdateActiveConnections, so accepting starts
                         ' only after the task is assigned. LongRunning asks the scheduler for a
                         ' dedicated thread for the endless poll loop.
-                        _ConnectionMontior = New Task(AddressOf DoMonitorConnections,
+                        _ConnectionMonitor = New Task(AddressOf DoMonitorConnections,
                                                      New MonitorInfo(_Listener, _Connections),
                                                      TaskCreationOptions.LongRunning)
-                        _ConnectionMontior.Start()
+                        _ConnectionMonitor.Start()
                     Catch ex As Exception
                         Trace.WriteLine(ex)
                     End Try
@@ -859,7 +855,7 @@ Public Class Ethernet
                             ' The running monitor is cancelled and its listener stopped, which
                             ' frees the port; that monitor then closes the old clients. The new
                             ' monitor gets a connection list of its own.
-                            DirectCast(_ConnectionMontior.AsyncState, MonitorInfo).Cancel = True
+                            DirectCast(_ConnectionMonitor.AsyncState, MonitorInfo).Cancel = True
                             _Listener.Stop()
                             _Connections = New List(Of ConnectionInfo)
                             _Listener = Nothing
@@ -867,10 +863,10 @@ Public Class Ethernet
                             _Listener.Start()
                             Try
                                 Trace.WriteLine("test rebootserver loop")
-                                _ConnectionMontior = New Task(AddressOf DoMonitorConnections,
+                                _ConnectionMonitor = New Task(AddressOf DoMonitorConnections,
                                                              New MonitorInfo(_Listener, _Connections),
                                                              TaskCreationOptions.LongRunning)
-                                _ConnectionMontior.Start()
+                                _ConnectionMonitor.Start()
                             Catch ex As Exception
                                 Trace.WriteLine(ex)
                             End Try
@@ -900,7 +896,7 @@ Public Class Ethernet
                     ' the listener stops, and with Cancel already set DoAcceptClient neither
                     ' registers it nor starts another accept. The monitor loop then exits and
                     ' closes every client.
-                    DirectCast(_ConnectionMontior.AsyncState, MonitorInfo).Cancel = True
+                    DirectCast(_ConnectionMonitor.AsyncState, MonitorInfo).Cancel = True
                     _Listener.Stop()
                     _Listener = Nothing
                     _ServerActive = False
@@ -922,7 +918,7 @@ Public Class Ethernet
                 '  try sends to all clients
                 Dim dataToSend() As Byte = Text.ASCIIEncoding.ASCII.GetBytes(message)
 
-                Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
+                Dim Info As MonitorInfo = DirectCast(_ConnectionMonitor.AsyncState, MonitorInfo)
                 ' The lock keeps an accepted client from being added while the loop runs.
                 SyncLock Info.Connections
                     For Each cInfo As ConnectionInfo In Info.Connections
@@ -936,7 +932,7 @@ Public Class Ethernet
             Else 'use of specified client (sending targeted is faster)
                 Dim dataToSend() As Byte = Text.ASCIIEncoding.ASCII.GetBytes(message)
 
-                Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
+                Dim Info As MonitorInfo = DirectCast(_ConnectionMonitor.AsyncState, MonitorInfo)
                 ' A client's position in _ActiveClients is used as its position in
                 ' Info.Connections, so both lists must keep the same order. An index of -1, or one
                 ' beyond the connection list, sends nothing.
@@ -953,7 +949,7 @@ Public Class Ethernet
         Public Sub Server_Send(ByVal message() As Byte, Optional ByVal Cl As ConnectedClient = Nothing)
             ' Same rule as the string overload: RemotePort 0 sends to every connected client.
             If Cl.RemotePort = 0 Then 'not specified client use post all data
-                Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
+                Dim Info As MonitorInfo = DirectCast(_ConnectionMonitor.AsyncState, MonitorInfo)
                 SyncLock Info.Connections
                     For Each cInfo As ConnectionInfo In Info.Connections
                         If cInfo.Client.Connected Then
@@ -964,7 +960,7 @@ Public Class Ethernet
                     Next
                 End SyncLock
             Else
-                Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
+                Dim Info As MonitorInfo = DirectCast(_ConnectionMonitor.AsyncState, MonitorInfo)
                 Dim Index As Integer = _ActiveClients.IndexOf(Cl)
                 If Index <= (Info.Connections.Count - 1) And Index > -1 Then
                     If Info.Connections(Index).Client.Connected Then
@@ -986,7 +982,7 @@ Public Class Ethernet
         ''' the active client list has been refreshed.
         ''' </summary>
         Private Sub DoAcceptClient(ByVal result As IAsyncResult)
-            Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
+            Dim Info As MonitorInfo = DirectCast(_ConnectionMonitor.AsyncState, MonitorInfo)
             ' The accept of a listener that a restart replaced completes when that listener stops;
             ' it belongs to no running monitor.
             If Info.Listener Is DirectCast(result.AsyncState, ConnectionInfo).Listener AndAlso Not Info.Cancel Then
@@ -999,12 +995,10 @@ Public Class Ethernet
                 ' set up.
                 ListenForNewClient()
                 Dim RemoteEP As IPEndPoint = CType(connectionInfo.Client.Client.RemoteEndPoint, IPEndPoint)
-                Dim newClient As New ConnectedClient
                 Trace.WriteLine("New Client at: " + RemoteEP.Address.ToString + ":" + RemoteEP.Port.ToString)
                 UpdateActiveConnections()
 
                 connectionInfo.AwaitData()
-                Dim AvRe As New Action(AddressOf UpdateActiveConnections)
             End If
         End Sub
         ''' <summary>
@@ -1049,13 +1043,7 @@ Public Class Ethernet
         ''' </summary>
         Private Sub DoMonitorConnections()
             Try
-                Dim activeAvRe As New Action(AddressOf UpdateActiveConnections)
-
-
-                Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
-
-                Dim ActiveClientsTemp As List(Of ConnectedClient) = New List(Of ConnectedClient)
-                Dim ActiveClientTemp As New ConnectedClient
+                Dim Info As MonitorInfo = DirectCast(_ConnectionMonitor.AsyncState, MonitorInfo)
 
 
                 Do
@@ -1095,12 +1083,11 @@ Public Class Ethernet
 
 
                                         'dump this data in a callback or in a buffer here. Needs to be smart for multi client scenario.
-                                        Dim var As IPEndPoint = cInfo.Client.Client.RemoteEndPoint
                                         Dim message As New ClientMessage
 
                                         If DataList.Count > 0 Then
-                                            message.ip = var.Address
-                                            message.port = var.Port
+                                            message.ip = RemoteEP.Address
+                                            message.port = RemoteEP.Port
                                             message.Message = DataList.ToArray
                                             AddData(message)
                                         End If
@@ -1134,7 +1121,7 @@ Public Class Ethernet
                         ' This waits on the monitor's own task, which cannot finish while it is
                         ' running, so the call acts as a pause of about 1 ms between polling
                         ' passes.
-                        _ConnectionMontior.Wait(1)
+                        _ConnectionMonitor.Wait(1)
                     Catch ex As Exception
                         Trace.WriteLine(ex)
 
@@ -1164,10 +1151,9 @@ Public Class Ethernet
 
 
             Dim ActiveClientsTemp As List(Of ConnectedClient) = New List(Of ConnectedClient)
-            ActiveClientsTemp.Clear()
             Dim ActiveClientTemp As New ConnectedClient
 
-            Dim Info As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
+            Dim Info As MonitorInfo = DirectCast(_ConnectionMonitor.AsyncState, MonitorInfo)
             ' One update at a time, so the newest connection list is the one written last. The loop
             ' walks a copy: dead connections are removed from the list itself, and other threads
             ' add to it meanwhile.
@@ -1377,11 +1363,10 @@ Public Class Ethernet
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function UDP_open(ByVal Destinationport As Integer, ByVal Localport As Integer) As Boolean
-            ' Destinationport becomes Recieve, the port broadcasts go to. Localport becomes Send,
-            ' the port bound locally. Both settings are shared by all instances.
-            If Not (Recieve = Destinationport) Or Not (Send = Localport) Then
-                Send = Localport
-                Recieve = Destinationport
+            ' Both settings are shared by all instances.
+            If Not (BroadcastPort = Destinationport) Or Not (ListenPort = Localport) Then
+                ListenPort = Localport
+                BroadcastPort = Destinationport
             End If
             _udp_started = True
             Return Me.InitializeEP()
@@ -1476,9 +1461,9 @@ Public Class Ethernet
                 End If
                 ' The previous client is closed first so its local port is free again. Binding a
                 ' port that is already in use throws, and the function returns False.
-                UDPlistener = New UdpClient(Send)
+                UDPlistener = New UdpClient(ListenPort)
 
-                EP = New IPEndPoint(IPAddress.Broadcast, Recieve)
+                EP = New IPEndPoint(IPAddress.Broadcast, BroadcastPort)
                 state = New UdpState(UDPlistener, EP)
                 ' The receive loop runs on the same socket that sends, so anything addressed to
                 ' the local port is queued.
@@ -1503,8 +1488,8 @@ Public Class Ethernet
                 ' EndReceive writes the sender's endpoint into the local e, not the one held in
                 ' UdpState. After UDP_Close, EndReceive throws, and the empty Catch ends the loop
                 ' without starting another receive.
-                Dim receibedbytes() As Byte = c.EndReceive(ar, e)
-                AddData(receibedbytes)
+                Dim receivedBytes() As Byte = c.EndReceive(ar, e)
+                AddData(receivedBytes)
                 c.BeginReceive(New AsyncCallback(AddressOf DataReceived), ar.AsyncState)
             Catch ex As Exception
 
