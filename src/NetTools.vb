@@ -65,8 +65,6 @@ Public Class NetTools
             Dim Subnet_Guest_IP As IPAddress = IPAddress.Parse(SubnetGuest)
             Dim Subnet_Guest_ipl As Long = BitConverter.ToUInt32(Subnet_Guest_IP.GetAddressBytes(), 0)
 
-            Dim ip As Long = BitConverter.ToUInt32(Host_IP.GetAddressBytes(), 0)
-
             Dim network As Long = (Subnet_Host_ipl Or Subnet_Guest_ipl)
             If (network And Guest_ipl) = (network And Host_ipl) Then
                 Return True
@@ -210,32 +208,31 @@ Retry:
         Private Function Discovery_CreateDiscoverTelegram() As Byte()
             Dim TempID As Byte() = BitConverter.GetBytes(TelegramID)
             TelegramID = TelegramID + 1
-            Dim Array(15) As Byte
+            Dim Telegram(15) As Byte
             Dim Rnd As New Random
-            ' VB's implicit conversion turns these "&H" strings into byte values.
-            Array(0) = "&H10"
-            Array(1) = "&H0"
-            Array(2) = "&H0"
-            Array(3) = "&H0"
-            Array(4) = "&Hff"
-            Array(5) = "&Hff"
-            Array(6) = "&Hff"
-            Array(7) = "&Hff"
+            Telegram(0) = &H10
+            Telegram(1) = &H0
+            Telegram(2) = &H0
+            Telegram(3) = &H0
+            Telegram(4) = &HFF
+            Telegram(5) = &HFF
+            Telegram(6) = &HFF
+            Telegram(7) = &HFF
             ' Bytes 4 to 9 are the target MAC slot. In the IP-settings telegram they hold the
             ' device's MAC.
-            Array(8) = "&Hff"
-            Array(9) = "&Hff"
+            Telegram(8) = &HFF
+            Telegram(9) = &HFF
             ' Bytes 10 to 13 hold TelegramID in machine byte order. The shared counter starts at
             ' 50 and rises by one per telegram.
-            Array(10) = TempID(0)
-            Array(11) = TempID(1)
-            Array(12) = TempID(2)
-            Array(13) = TempID(3)
+            Telegram(10) = TempID(0)
+            Telegram(11) = TempID(1)
+            Telegram(12) = TempID(2)
+            Telegram(13) = TempID(3)
 
             ' Random.Next excludes its upper bound, so these bytes range from 0 to 254.
-            Array(14) = Rnd.Next(0, 255)
-            Array(15) = Rnd.Next(0, 255)
-            Return Array
+            Telegram(14) = Rnd.Next(0, 255)
+            Telegram(15) = Rnd.Next(0, 255)
+            Return Telegram
         End Function
         Private Function Discovery_ConvertBytesToDevice(ByVal Input As String) As Discovery_Device
             Try
@@ -247,7 +244,7 @@ Retry:
                 End While
                 ' NUL characters are removed before parsing. XmlResolver is set to Nothing so no
                 ' external resources are fetched while loading.
-                Dim oReader As New System.IO.StringReader(Input.Replace(ChrW(Val("&H00")), ""))
+                Dim oReader As New System.IO.StringReader(Input.Replace(vbNullChar, ""))
                 Dim oXmlDoc As New XmlDocument()
                 oXmlDoc.XmlResolver = Nothing
                 oXmlDoc.Load(oReader)
@@ -306,62 +303,62 @@ Retry:
             End Try
         End Function
         Public Function Discovery_ChangeIPSettings(ByVal Device As Discovery_Device, ByVal IPaddress As String, ByVal SubnetMask As String) As Boolean
-            Dim Geluk As String = Nothing
+            Dim IPconfigXML As String = Nothing
             ' A device with a DHCP client also gets DHCPClientEnabled FALSE in the same telegram
             ' as the new address.
             If Device.HAsDHCPclient = True Then
-                Geluk = "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbNewLine & "<IPconfig MACAddr=""" & Device.MAC.ToLower & """>" & vbNewLine _
+                IPconfigXML = "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbNewLine & "<IPconfig MACAddr=""" & Device.MAC.ToLower & """>" & vbNewLine _
                      & "<Item key=""IPAddress"" value=""" & IPaddress & """/><Item key=""IPMask"" value=""" & SubnetMask & """/>" & vbNewLine _
                      & "<Item key=""DHCPClientEnabled"" value=""FALSE""/></IPconfig>"
             Else
-                Geluk = "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbNewLine & "<IPconfig MACAddr=""" & Device.MAC.ToLower & """>" & vbNewLine _
+                IPconfigXML = "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbNewLine & "<IPconfig MACAddr=""" & Device.MAC.ToLower & """>" & vbNewLine _
                  & "<Item key=""IPAddress"" value=""" & IPaddress & """/><Item key=""IPMask"" value=""" & SubnetMask & """/>" & vbNewLine _
                  & "</IPconfig>"
             End If
 
-            Dim Telegramlength As UInt16 = Geluk.Length
+            Dim Telegramlength As UInt16 = IPconfigXML.Length
             Dim LenArray As Byte() = BitConverter.GetBytes(Telegramlength)
 
             ' The XML is sent as ASCII, so characters outside ASCII do not survive.
-            Dim XMLData As Byte() = System.Text.Encoding.ASCII.GetBytes(Geluk)
+            Dim XMLData As Byte() = System.Text.Encoding.ASCII.GetBytes(IPconfigXML)
             Dim TempID As Byte() = BitConverter.GetBytes(TelegramID)
             TelegramID = TelegramID + 1
             Dim Rnd As New Random
 
-            Dim Array(15) As Byte
-            Array(0) = "&H11"
-            Array(1) = "&H0"
+            Dim Telegram(15) As Byte
+            Telegram(0) = &H11
+            Telegram(1) = &H0
             ' The length goes out high byte first: LenArray is in machine order, so index 1 is
-            ' read before index 0. Geluk.Length equals the byte count only because ASCII gives one
-            ' byte per character. Assigning a length over 65535 to UInt16 throws.
-            Array(2) = LenArray(1)
-            Array(3) = LenArray(0)
+            ' read before index 0. IPconfigXML.Length equals the byte count only because ASCII gives
+            ' one byte per character. Assigning a length over 65535 to UInt16 throws.
+            Telegram(2) = LenArray(1)
+            Telegram(3) = LenArray(0)
             ' These substrings need the two-digit colon form "XX:XX:XX:XX:XX:XX" built in
             ' Discovery_ConvertBytesToDevice. Any other form throws here, outside the Try.
-            Array(4) = Convert.ToByte(Device.MAC.Substring(0, 2), 16)
-            Array(5) = Convert.ToByte(Device.MAC.Substring(3, 2), 16)
-            Array(6) = Convert.ToByte(Device.MAC.Substring(6, 2), 16)
-            Array(7) = Convert.ToByte(Device.MAC.Substring(9, 2), 16)
-            Array(8) = Convert.ToByte(Device.MAC.Substring(12, 2), 16)
-            Array(9) = Convert.ToByte(Device.MAC.Substring(15, 2), 16)
+            Telegram(4) = Convert.ToByte(Device.MAC.Substring(0, 2), 16)
+            Telegram(5) = Convert.ToByte(Device.MAC.Substring(3, 2), 16)
+            Telegram(6) = Convert.ToByte(Device.MAC.Substring(6, 2), 16)
+            Telegram(7) = Convert.ToByte(Device.MAC.Substring(9, 2), 16)
+            Telegram(8) = Convert.ToByte(Device.MAC.Substring(12, 2), 16)
+            Telegram(9) = Convert.ToByte(Device.MAC.Substring(15, 2), 16)
 
 
-            Array(10) = TempID(0)
-            Array(11) = TempID(1)
-            Array(12) = TempID(2)
-            Array(13) = TempID(3)
-            Array(14) = Rnd.Next(0, 255)
-            Array(15) = Rnd.Next(0, 255)
+            Telegram(10) = TempID(0)
+            Telegram(11) = TempID(1)
+            Telegram(12) = TempID(2)
+            Telegram(13) = TempID(3)
+            Telegram(14) = Rnd.Next(0, 255)
+            Telegram(15) = Rnd.Next(0, 255)
             ' The array grows to 17 + XMLData.Length bytes: the 16-byte header, the XML, and one
             ' trailing zero byte.
-            ReDim Preserve Array(0 To 16 + XMLData.Length)
+            ReDim Preserve Telegram(0 To 16 + XMLData.Length)
             For i = 0 To XMLData.Length - 1
-                Array(16 + i) = XMLData(i)
+                Telegram(16 + i) = XMLData(i)
             Next
             Dim U As New UDP
             Try
                 If Not U.UDP_open(30718, 30718) Then Return False
-                U.Send_BroadcastMessage(Array)
+                U.Send_BroadcastMessage(Telegram)
                 U.UDP_Close()
                 Return True
             Catch
@@ -561,10 +558,10 @@ Retry:
                 counter = 0
                 Dim ret As New Generic.Queue(Of String)
                 'Subnet aanpassen
-                Dim z As New Queue(Of String) 'Bereik a
-                Dim v As New Queue(Of String) 'bereik b
-                Dim x As New Queue(Of String) 'bereik c
-                Dim c As New Queue(Of String) 'bereik d
+                Dim FirstOctets As New Queue(Of String)
+                Dim SecondOctets As New Queue(Of String)
+                Dim ThirdOctets As New Queue(Of String)
+                Dim FourthOctets As New Queue(Of String)
 
                 'verdelen van de strings. IP adres in array
 
@@ -577,13 +574,13 @@ Retry:
                 For a = 0 To 3
                     Select Case a
                         Case 0
-                            Work = z
+                            Work = FirstOctets
                         Case 1
-                            Work = v
+                            Work = SecondOctets
                         Case 2
-                            Work = x
+                            Work = ThirdOctets
                         Case 3
-                            Work = c
+                            Work = FourthOctets
                     End Select
                     ' String octets are compared and Anded through VB's implicit string-to-number
                     ' conversion. Each array must have four parts; otherwise the Catch returns
@@ -606,19 +603,19 @@ Retry:
                     End If
                 Next
 
-                For Each a In z
-                    For Each b In v
-                        For Each cc In x
-                            For Each d In c
-                                Dim geluk As String = String.Format("{0}.{1}.{2}.{3}", a, b, cc, d)
+                For Each a In FirstOctets
+                    For Each b In SecondOctets
+                        For Each c In ThirdOctets
+                            For Each d In FourthOctets
+                                Dim CandidateIP As String = String.Format("{0}.{1}.{2}.{3}", a, b, c, d)
 
-                                If geluk = IPaddr = False Then
+                                If CandidateIP = IPaddr = False Then
                                     counter = counter + 1
                                     ' The check runs before enqueueing, so at most 32766 addresses
                                     ' are returned per adapter. Counter is shared and reset at the
                                     ' start of each call.
                                     If counter = &H7FFF Then Return ret.ToArray
-                                    ret.Enqueue(geluk)
+                                    ret.Enqueue(CandidateIP)
                                 End If
                             Next
                         Next
