@@ -181,7 +181,7 @@ Public Class USB
         Dim bytesWritten As Integer
         Try
             ' 5 second Write Timeout.
-            If (str.Length <> 0 Or 0) Then
+            If str.Length <> 0 Then
                 ec = writer.Write(str, 5000, bytesWritten)
                 If (ec <> ErrorCode.None) Then
                     Throw New Exception(UsbDevice.LastErrorString)
