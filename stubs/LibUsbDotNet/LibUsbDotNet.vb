@@ -9,26 +9,26 @@ Imports LibUsbDotNet.Main
 Namespace LibUsbDotNet
 
     Friend NotInheritable Class LibUsb
-        Private Const Lib1 As String = "libusb-1.0.so.0"
+        Private Const LibraryName As String = "libusb-1.0.so.0"
         Friend Const ERROR_TIMEOUT As Integer = -7
 
-        <DllImport(Lib1)> Friend Shared Function libusb_init(ByRef ctx As IntPtr) As Integer
+        <DllImport(LibraryName)> Friend Shared Function libusb_init(ByRef ctx As IntPtr) As Integer
         End Function
-        <DllImport(Lib1)> Friend Shared Sub libusb_exit(ByVal ctx As IntPtr)
+        <DllImport(LibraryName)> Friend Shared Sub libusb_exit(ByVal ctx As IntPtr)
         End Sub
-        <DllImport(Lib1)> Friend Shared Function libusb_open_device_with_vid_pid(ByVal ctx As IntPtr, ByVal vid As UShort, ByVal pid As UShort) As IntPtr
+        <DllImport(LibraryName)> Friend Shared Function libusb_open_device_with_vid_pid(ByVal ctx As IntPtr, ByVal vid As UShort, ByVal pid As UShort) As IntPtr
         End Function
-        <DllImport(Lib1)> Friend Shared Function libusb_set_configuration(ByVal handle As IntPtr, ByVal configuration As Integer) As Integer
+        <DllImport(LibraryName)> Friend Shared Function libusb_set_configuration(ByVal handle As IntPtr, ByVal configuration As Integer) As Integer
         End Function
-        <DllImport(Lib1)> Friend Shared Function libusb_claim_interface(ByVal handle As IntPtr, ByVal iface As Integer) As Integer
+        <DllImport(LibraryName)> Friend Shared Function libusb_claim_interface(ByVal handle As IntPtr, ByVal iface As Integer) As Integer
         End Function
-        <DllImport(Lib1)> Friend Shared Function libusb_release_interface(ByVal handle As IntPtr, ByVal iface As Integer) As Integer
+        <DllImport(LibraryName)> Friend Shared Function libusb_release_interface(ByVal handle As IntPtr, ByVal iface As Integer) As Integer
         End Function
-        <DllImport(Lib1)> Friend Shared Sub libusb_close(ByVal handle As IntPtr)
+        <DllImport(LibraryName)> Friend Shared Sub libusb_close(ByVal handle As IntPtr)
         End Sub
-        <DllImport(Lib1)> Friend Shared Function libusb_bulk_transfer(ByVal handle As IntPtr, ByVal endpoint As Byte, ByVal data As Byte(), ByVal length As Integer, ByRef transferred As Integer, ByVal timeout As UInteger) As Integer
+        <DllImport(LibraryName)> Friend Shared Function libusb_bulk_transfer(ByVal handle As IntPtr, ByVal endpoint As Byte, ByVal data As Byte(), ByVal length As Integer, ByRef transferred As Integer, ByVal timeout As UInteger) As Integer
         End Function
-        <DllImport(Lib1)> Private Shared Function libusb_error_name(ByVal code As Integer) As IntPtr
+        <DllImport(LibraryName)> Private Shared Function libusb_error_name(ByVal code As Integer) As IntPtr
         End Function
 
         Friend Shared Function ErrorName(ByVal code As Integer) As String
