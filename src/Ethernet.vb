@@ -983,10 +983,10 @@ Public Class Ethernet
         ''' </summary>
         Private Sub DoAcceptClient(ByVal result As IAsyncResult)
             Dim Info As MonitorInfo = DirectCast(_ConnectionMonitor.AsyncState, MonitorInfo)
+            Dim connectionInfo = DirectCast(result.AsyncState, ConnectionInfo)
             ' The accept of a listener that a restart replaced completes when that listener stops;
             ' it belongs to no running monitor.
-            If Info.Listener Is DirectCast(result.AsyncState, ConnectionInfo).Listener AndAlso Not Info.Cancel Then
-                Dim connectionInfo = DirectCast(result.AsyncState, ConnectionInfo)
+            If Info.Listener Is connectionInfo.Listener AndAlso Not Info.Cancel Then
                 connectionInfo.AcceptClient(result)
                 SyncLock Info.Connections
                     Info.Connections.Add(connectionInfo)
